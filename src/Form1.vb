@@ -10,7 +10,7 @@ Public Class Form1
     Private timeCounter As Integer
     Private path As Object = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
     Private fullPath As Object = IO.Path.Combine(path, "Soaper", "Token.dat")
-    Dim base64Key As String = "BASE64_AES_KEY_PLACEHOLDER"
+    Dim base64Key As String = ConfigurationManager.AppSettings("AesKey")
     Dim refreshTimer As Timer
     Public Sub New()
         InitializeComponent()
