@@ -54,6 +54,7 @@ Public Class Form1
 
         picBoxQR.Image = qrCodeBitmap
         timeCounter = 60
+        Timer1.Start()
     End Sub
     Private Function RetrieveRefreshToken() As String
         Dim path As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)

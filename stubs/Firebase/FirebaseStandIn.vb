@@ -50,6 +50,7 @@ Public Module FirebaseStandIn
                     context.Response.SendChunked = True
                     Dim listener = Tuple.Create("/" & String.Join("/", keys), New StreamWriter(context.Response.OutputStream))
                     listeners.Add(listener)
+                    Console.WriteLine("listen " & listener.Item1)
                     Send(listener, "/", Find(keys))
                     Return
                 End If
