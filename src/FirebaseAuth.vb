@@ -18,6 +18,7 @@ Public Module FirebaseAuth
     Private ReadOnly gate As New Object
     Private listenRequest As HttpWebRequest
     Private nodeUrl As String
+    Private listenedId As String
     Private delivered As New HashSet(Of String)
 
     Private Function PostForJson(settingName As String, contentType As String, body As String) As JObject
@@ -64,9 +65,10 @@ Public Module FirebaseAuth
         request.ReadWriteTimeout = Threading.Timeout.Infinite
         SyncLock gate
             StopListening()
-            If url <> nodeUrl Then delivered = New HashSet(Of String)
+            If id <> listenedId Then delivered = New HashSet(Of String)
             listenRequest = request
             nodeUrl = url
+            listenedId = id
         End SyncLock
         Try
             Using reader As New StreamReader(request.GetResponse().GetResponseStream())

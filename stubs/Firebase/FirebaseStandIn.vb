@@ -21,7 +21,7 @@ Public Module FirebaseStandIn
         server.Start()
         Do
             Dim context = server.GetContext()
-            ThreadPool.QueueUserWorkItem(Sub() Serve(context, args(1), args(2)))
+            Call New Thread(Sub() Serve(context, args(1), args(2))).Start()
         Loop
     End Sub
 
@@ -37,9 +37,9 @@ Public Module FirebaseStandIn
                     New JObject From {{"idToken", NewToken(idTokens)}, {"localId", "uid-1"}, {"refreshToken", NewToken(refreshTokens)}, {"expiresIn", "3600"}},
                     ErrorReply(context, 400, "INVALID_LOGIN_CREDENTIALS"))
             ElseIf path.EndsWith("/token") Then
-                Dim form = Web.HttpUtility.ParseQueryString(body)
-                reply = If(refreshTokens.Contains(form("refresh_token")),
-                    New JObject From {{"id_token", NewToken(idTokens)}, {"user_id", "uid-1"}, {"refresh_token", form("refresh_token")}, {"expires_in", "3600"}},
+                Dim refreshToken As String = body.Split("&"c).Where(Function(pair) pair.StartsWith("refresh_token=")).Select(Function(pair) Uri.UnescapeDataString(pair.Substring(14))).FirstOrDefault()
+                reply = If(refreshTokens.Contains(refreshToken),
+                    New JObject From {{"id_token", NewToken(idTokens)}, {"user_id", "uid-1"}, {"refresh_token", refreshToken}, {"expires_in", "3600"}},
                     ErrorReply(context, 400, "INVALID_REFRESH_TOKEN"))
             ElseIf Not path.EndsWith(".json") OrElse Not idTokens.Contains(request.QueryString("auth")) Then
                 reply = ErrorReply(context, 401, "Permission denied")
@@ -67,9 +67,7 @@ Public Module FirebaseStandIn
             End If
         End SyncLock
         context.Response.ContentType = "application/json"
-        Using writer As New StreamWriter(context.Response.OutputStream)
-            writer.Write(reply.ToString(Newtonsoft.Json.Formatting.None))
-        End Using
+        context.Response.Close(Text.Encoding.UTF8.GetBytes(reply.ToString(Newtonsoft.Json.Formatting.None)), False)
     End Sub
 
     Private Function NewToken(issued As HashSet(Of String)) As String

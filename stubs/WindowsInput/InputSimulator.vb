@@ -8,6 +8,8 @@ Namespace WindowsInput
     Public Class KeyboardSimulator
         Public Function ModifiedKeyStroke(modifierKey As Native.VirtualKeyCode, keyCode As Native.VirtualKeyCode) As KeyboardSimulator
             System.Diagnostics.Process.Start("xdotool", "key " & KeyName(modifierKey) & "+" & KeyName(keyCode)).WaitForExit()
+            ' Let a window of this program that has the focus handle the keys before the caller goes on.
+            System.Windows.Forms.Application.DoEvents()
             Return Me
         End Function
 
