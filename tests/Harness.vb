@@ -41,7 +41,7 @@ Friend Module Harness
         Started = WaitFor(Function() New Sockets.TcpClient("127.0.0.1", CInt(sqlPort)).Connected AndAlso Node("none") = "null")
     End Sub
 
-    ''' <summary>In a process of its own: Mono's System.Web loses this AppDomain's settings once an HttpListener ran here.</summary>
+    ''' <summary>Runs a stand-in in a process of its own, as the README starts it, until the tests end.</summary>
     Private Sub StartStandIn(program As String, arguments As String)
         Dim standIn = Process.Start(New ProcessStartInfo("mono", program & " " & arguments) With {.UseShellExecute = False, .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory})
         AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() standIn.Kill()
