@@ -52,6 +52,7 @@ Public Class Form1
         Dim qrCode As New QRCode(qrCodeData)
         Dim qrCodeBitmap As Bitmap = qrCode.GetGraphic(moduleSize)
 
+        picBoxQR.Image?.Dispose()
         picBoxQR.Image = qrCodeBitmap
         timeCounter = 60
         Timer1.Start()
@@ -175,7 +176,7 @@ Public Class Form1
             refreshTimer.Start()
         End If
 
-        Dim credentials = FirebaseAuth.GetIdTokenAndUid("user@mail.example", "PASSWORD_PLACEHOLDER")
+        Dim credentials = FirebaseAuth.GetIdTokenAndUid(ConfigurationManager.AppSettings("FirebaseEmail"), ConfigurationManager.AppSettings("FirebasePassword"))
         Dim idToken As String = credentials.Item1
         Dim userId As String = credentials.Item2
         Dim refreshToken As String = credentials.Item3
@@ -197,7 +198,7 @@ Public Class Form1
         ' If the refresh token doesn't exist or failed, authenticate using email and password
         If String.IsNullOrEmpty(idToken) OrElse String.IsNullOrEmpty(userId) Then
             Debug.WriteLine("Using email and password to authenticate...")
-            Dim loginResult = FirebaseAuth.GetIdTokenAndUid("user@mail.example", "PASSWORD_PLACEHOLDER")
+            Dim loginResult = FirebaseAuth.GetIdTokenAndUid(ConfigurationManager.AppSettings("FirebaseEmail"), ConfigurationManager.AppSettings("FirebasePassword"))
             idToken = loginResult.Item1
             userId = loginResult.Item2
             refreshToken = loginResult.Item3 ' Extract the refresh token

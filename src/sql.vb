@@ -28,12 +28,14 @@ Public Class sql
             connection3.Close()
             Return executeScalar
         Catch ex As Exception
+            connection3.Close()
             Return ""
         End Try
     End Function
     ''' <summary>
-    ''' Runs a caller-built command, so its parameters are kept. It has no Try, so query errors
-    ''' reach the caller. The command is disposed afterwards and cannot be reused.
+    ''' Runs a caller-built command, so its parameters are kept. It has no Catch, so query errors
+    ''' reach the caller; no rows or NULL give an empty string. The command is disposed afterwards
+    ''' and cannot be reused.
     ''' </summary>
     Public Function executeScalar(ByVal cmd As SqlClient.SqlCommand) As String
         Dim connection3 As New SqlConnection()
@@ -41,9 +43,12 @@ Public Class sql
         connection3 = New SqlConnection(ConfigurationManager.ConnectionStrings("npireferraltestConnectionString").ConnectionString)
         cmd.Connection = connection3
         cmd.Connection.Open()
-        retVal3 = cmd.ExecuteScalar().ToString()
-        cmd.Dispose()
-        connection3.Close()
+        Try
+            retVal3 = If(cmd.ExecuteScalar(), "").ToString()
+        Finally
+            cmd.Dispose()
+            connection3.Close()
+        End Try
         Return retVal3
     End Function
     ''' <summary>
@@ -67,9 +72,12 @@ Public Class sql
         table = New DataTable("returnme")
         ' Load consumes the reader's first result set; further result sets are not read.
         table.Load(reader)
+        reader.Close()
+        connection.Close()
 
         Return table
 L0:
+        connection.Close()
         Return executeNonScalar
     End Function
     ''' <summary>
@@ -82,9 +90,12 @@ L0:
         cmd.Connection = connection3
         cmd.Connection.Open()
         cmd.Connection = connection3
-        cmd.ExecuteScalar()
-        cmd.Dispose()
-        connection3.Close()
+        Try
+            cmd.ExecuteScalar()
+        Finally
+            cmd.Dispose()
+            connection3.Close()
+        End Try
     End Sub
 
     'Direct execute sql command with CommandText. (There is no SqlParameter)
@@ -97,9 +108,12 @@ L0:
         cmd.Connection = connection3
         cmd.Connection.Open()
         cmd.Connection = connection3
-        cmd.ExecuteScalar()
-        cmd.Dispose()
-        connection3.Close()
+        Try
+            cmd.ExecuteScalar()
+        Finally
+            cmd.Dispose()
+            connection3.Close()
+        End Try
     End Sub
 
     'Insert and Update command

@@ -14,6 +14,10 @@ Public Class Form1Tests
         Assert.NotEqual(before, id)
         Assert.True(OnUi(Function() Form.picBoxQR.Visible AndAlso Form.picBoxQR.Image IsNot Nothing AndAlso Form.Button1.Text = "Refresh" AndAlso Form.btnLogout.Enabled))
         Assert.NotEmpty(crypto.DecryptAES256(File.ReadAllText(tokenFile), Key))
+        ' The account's password is a setting, not text in the program.
+        Dim latin1 As Text.Encoding = Text.Encoding.GetEncoding(28591)
+        Dim program As String = latin1.GetString(File.ReadAllBytes(GetType(Form1).Assembly.Location))
+        Assert.DoesNotContain(latin1.GetString(Text.Encoding.Unicode.GetBytes(ConfigurationManager.AppSettings("FirebasePassword"))), program)
     End Sub
 
     <Fact>

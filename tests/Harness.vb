@@ -15,11 +15,11 @@ Friend Module Harness
     Friend PasteBox As TextBox
 
     Friend ReadOnly Started As Boolean
+    Private ReadOnly sqlPort As String = ConfigurationManager.ConnectionStrings("npireferraltestConnectionString").ConnectionString.Split(","c, ";"c)(1)
 
     Sub New()
         ' Threads started here may not read this module's fields until its constructor has ended.
         Dim url As String = databaseUrl
-        Dim sqlPort As String = ConfigurationManager.ConnectionStrings("npireferraltestConnectionString").ConnectionString.Split(","c, ";"c)(1)
         StartStandIn("Firebase.exe", $"{url}/ user@mail.example PASSWORD_PLACEHOLDER")
         StartStandIn("SqlServer.exe", $"{sqlPort} qr.sql")
         Dim ready As New ManualResetEventSlim
@@ -117,6 +117,11 @@ Friend Module Harness
 
     Private Function NodeUrl(id As String) As String
         Return $"{databaseUrl}/{id}.json?auth={FirebaseAuth.GetIdTokenAndUid("user@mail.example", "PASSWORD_PLACEHOLDER").Item1}"
+    End Function
+
+    ''' <summary>This process's connections to the SQL Server stand-in, pooled ones included.</summary>
+    Friend Function SqlConnections() As Integer
+        Return NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(c) c.RemoteEndPoint.Port = CInt(sqlPort) AndAlso c.State = NetworkInformation.TcpState.Established)
     End Function
 
     Friend Function Pasted() As String

@@ -41,6 +41,7 @@ Public Class SqlTests
         Dim command As New SqlCommand("select @value")
         command.Parameters.AddWithValue("@value", "kept")
         Assert.Equal("kept", data.executeScalar(command))
+        Assert.Equal("", data.executeScalar(New SqlCommand("select 1 where 1 = 0")))
     End Sub
 
     <Fact>
@@ -49,6 +50,13 @@ Public Class SqlTests
         Assert.Equal("returnme", table.TableName)
         Assert.Equal(2, table.Rows.Count)
         Assert.Null(data.executeNonScalar("select * from missing"))
+        ' Each call hands its connection back to the pool, whether the query ran or failed.
+        Dim before As Integer = SqlConnections()
+        For count As Integer = 1 To 5
+            data.executeNonScalar("select 1")
+            data.executeNonScalar("select * from missing")
+        Next
+        Assert.True(SqlConnections() - before < 5)
     End Sub
 
     <Fact>
