@@ -10,25 +10,20 @@ Public Class sql
     ''' </summary>
     Public Function executeScalar(selectstring As String) As String
 
-        Dim connection3 As New SqlConnection()
-        Dim dbCommand3 As New SqlCommand
-
-        connection3 = New SqlConnection(ConfigurationManager.ConnectionStrings("npireferraltestConnectionString").ConnectionString)
-        dbCommand3.Connection = connection3
+        Dim connection As New SqlConnection(ConfigurationManager.ConnectionStrings("npireferraltestConnectionString").ConnectionString)
         ' The connection lookup and Open sit outside the Try, so a missing configuration entry or
         ' a failed open reaches the caller instead of returning an empty string.
-        dbCommand3.Connection.Open()
+        connection.Open()
 
         Try
-            Dim sSQL As String = selectstring
-            dbCommand3 = New SqlCommand(sSQL, connection3)
-            Dim x = dbCommand3.ExecuteScalar
+            Dim dbCommand As New SqlCommand(selectstring, connection)
+            Dim x = dbCommand.ExecuteScalar
             executeScalar = If(x IsNot Nothing, x.ToString(), "")
-            dbCommand3.Dispose()
-            connection3.Close()
+            dbCommand.Dispose()
+            connection.Close()
             Return executeScalar
         Catch ex As Exception
-            connection3.Close()
+            connection.Close()
             Return ""
         End Try
     End Function
@@ -38,18 +33,17 @@ Public Class sql
     ''' and cannot be reused.
     ''' </summary>
     Public Function executeScalar(ByVal cmd As SqlClient.SqlCommand) As String
-        Dim connection3 As New SqlConnection()
-        Dim retVal3 As String
-        connection3 = New SqlConnection(ConfigurationManager.ConnectionStrings("npireferraltestConnectionString").ConnectionString)
-        cmd.Connection = connection3
+        Dim connection As New SqlConnection(ConfigurationManager.ConnectionStrings("npireferraltestConnectionString").ConnectionString)
+        Dim retVal As String
+        cmd.Connection = connection
         cmd.Connection.Open()
         Try
-            retVal3 = If(cmd.ExecuteScalar(), "").ToString()
+            retVal = If(cmd.ExecuteScalar(), "").ToString()
         Finally
             cmd.Dispose()
-            connection3.Close()
+            connection.Close()
         End Try
-        Return retVal3
+        Return retVal
     End Function
     ''' <summary>
     ''' Reads every row of the query into a DataTable named returnme. Any error jumps to L0 and
@@ -59,13 +53,10 @@ Public Class sql
     Public Function executeNonScalar(ByVal selectstring As String) As Data.DataTable
         On Error GoTo L0
         Dim connection As New SqlConnection()
-        Dim dbCommand As New SqlCommand
 
         connection = New SqlConnection(ConfigurationManager.ConnectionStrings("npireferraltestConnectionString").ConnectionString)
-        dbCommand.Connection = connection
-        dbCommand.Connection.Open()
-        Dim sSQL = selectstring
-        dbCommand = New SqlCommand(sSQL, connection)
+        connection.Open()
+        Dim dbCommand As New SqlCommand(selectstring, connection)
         Dim reader As SqlDataReader = dbCommand.ExecuteReader()
         Dim table As DataTable
 
@@ -85,34 +76,30 @@ L0:
     ''' result. The command is disposed afterwards.
     ''' </summary>
     Public Sub executeCommand(ByVal cmd As SqlClient.SqlCommand)
-        Dim connection3 As New SqlConnection()
-        connection3 = New SqlConnection(ConfigurationManager.ConnectionStrings("npireferraltestConnectionString").ConnectionString)
-        cmd.Connection = connection3
+        Dim connection As New SqlConnection(ConfigurationManager.ConnectionStrings("npireferraltestConnectionString").ConnectionString)
+        cmd.Connection = connection
         cmd.Connection.Open()
-        cmd.Connection = connection3
         Try
             cmd.ExecuteScalar()
         Finally
             cmd.Dispose()
-            connection3.Close()
+            connection.Close()
         End Try
     End Sub
 
     'Direct execute sql command with CommandText. (There is no SqlParameter)
     Public Sub executeCommand(ByVal cmdText As String)
-        Dim connection3 As New SqlConnection()
+        Dim connection As New SqlConnection(ConfigurationManager.ConnectionStrings("npireferraltestConnectionString").ConnectionString)
         Dim cmd As New SqlCommand
         cmd.CommandText = cmdText
 
-        connection3 = New SqlConnection(ConfigurationManager.ConnectionStrings("npireferraltestConnectionString").ConnectionString)
-        cmd.Connection = connection3
+        cmd.Connection = connection
         cmd.Connection.Open()
-        cmd.Connection = connection3
         Try
             cmd.ExecuteScalar()
         Finally
             cmd.Dispose()
-            connection3.Close()
+            connection.Close()
         End Try
     End Sub
 
