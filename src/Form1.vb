@@ -8,8 +8,8 @@ Imports System.IO
 Public Class Form1
     Dim uniqueIDholder As String
     Private timeCounter As Integer
-    Private path As Object = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
-    Private fullPath As Object = IO.Path.Combine(path, "Soaper", "Token.dat")
+    Private path As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
+    Private fullPath As String = IO.Path.Combine(path, "Soaper", "Token.dat")
     Dim base64Key As String = ConfigurationManager.AppSettings("AesKey")
     Dim refreshTimer As Timer
     Public Sub New()
@@ -26,7 +26,6 @@ Public Class Form1
         End If
         Debug.WriteLine("copying to clipboard")
         Try
-            Dim iData As IDataObject = Clipboard.GetDataObject()
             Clipboard.SetText(e.DecryptedData)
             ' Add a small delay
             System.Threading.Thread.Sleep(100)
@@ -118,7 +117,7 @@ Public Class Form1
         Dim answer As String = sql.executeScalar("select response from qr where secretKey='" & uniqueIDholder & "'")
 
         Dim encryption As New encryption
-        If Trim(answer.ToString) <> "" Then 'response has been made
+        If Trim(answer) <> "" Then 'response has been made
             answer = encryption.DecryptAES256(answer, Me.base64Key)
 
             answer = HttpUtility.UrlDecode(answer).Replace(vbLf, "<br/>")
@@ -127,7 +126,6 @@ Public Class Form1
 
             sql.deleteQR(uniqueIDholder)
             Timer1.Enabled = False
-        Else
         End If
 
 
@@ -172,14 +170,11 @@ Public Class Form1
         If refreshTimer Is Nothing Then
             refreshTimer = New Timer()
             refreshTimer.Interval = 3540000 ' 59 minutes
-            AddHandler refreshTimer.Tick, AddressOf Timer_Tick
+            AddHandler refreshTimer.Tick, AddressOf refreshTimer_Tick
             refreshTimer.Start()
         End If
 
-        Dim credentials = FirebaseAuth.GetIdTokenAndUid(ConfigurationManager.AppSettings("FirebaseEmail"), ConfigurationManager.AppSettings("FirebasePassword"))
-        Dim idToken As String = credentials.Item1
-        Dim userId As String = credentials.Item2
-        Dim refreshToken As String = credentials.Item3
+        FirebaseAuth.GetIdTokenAndUid(ConfigurationManager.AppSettings("FirebaseEmail"), ConfigurationManager.AppSettings("FirebasePassword"))
         Await ExecuteFirebaseLogic()
     End Sub
     Private Async Function ExecuteFirebaseLogic() As Task
@@ -217,7 +212,7 @@ Public Class Form1
         End If
 
     End Function
-    Private Async Sub Timer_Tick(sender As Object, e As EventArgs)
+    Private Async Sub refreshTimer_Tick(sender As Object, e As EventArgs)
         Try
             Await ExecuteFirebaseLogic()
             Debug.WriteLine("Refreshing token")

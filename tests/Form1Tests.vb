@@ -84,7 +84,7 @@ Public Class Form1Tests
         Beam(id, "one")
         Assert.True(WaitFor(Function() Pasted() = "one"))
         File.Delete(tokenFile)
-        CallHandler("Timer_Tick")
+        CallHandler("refreshTimer_Tick")
         Assert.True(WaitFor(Function() File.Exists(tokenFile)))
         Beam(id, "two")
         Assert.True(WaitFor(Function() Pasted() = "onetwo"))
